@@ -126,7 +126,7 @@ Public Class cModExtFidElite
         Case Else
           '* OK___loacId//loamId//name||hatId//loamId//name
           reponse = cTools.SubstringAfterFirst(reponse, "___")
-          Dim split() As String = reponse.Split(New Char() {"|"c})
+          Dim split() As String = reponse.Split(New String() {"||"}, StringSplitOptions.None)
           If split.Length > 1 Then
             Dim _listAc As New List(Of String)
             For Each s As String In split
@@ -171,7 +171,7 @@ Public Class cModExtFidElite
         Case Else
           '* OK___offerId//productName//remiseMontant//remisePourcent||offerId//productName//remiseMontant//remisePourcent
           reponse = cTools.SubstringAfterFirst(reponse, "OK___")
-          Dim split() As String = reponse.Split(New Char() {"|"c})
+          Dim split() As String = reponse.Split(New String() {"||"}, StringSplitOptions.None)
           Dim cSplit() As String = Nothing
           Dim _listOffers As New List(Of String)
           For Each s As String In split
@@ -217,7 +217,7 @@ Public Class cModExtFidElite
     Dim colFournStr As Integer = CInt([Enum].Parse(colDef, "fournStr"))
     Dim colQte As Integer = CInt([Enum].Parse(colDef, "qte"))
     Dim colIdArt As Integer = CInt([Enum].Parse(colDef, "idArt"))
-    Using dc As New dcCaisseDataContext(gDBConfigMgr.cxString)
+    Using dc As New dcFournDataContext(gDBConfigMgr.cxString)
       For part_row As Integer = 1 To fg.Rows.Count - 2
         If CLng(fg(part_row, colIdArt)) = 0 Then
           id = 0
