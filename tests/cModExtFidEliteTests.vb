@@ -1,6 +1,5 @@
 Public Class cModExtFidEliteTests
   Private Const PROG1 As String = "YOUR_PROGRAM_ID_1"
-  Private Const PROG2 As String = "YOUR_PROGRAM_ID_2"
   Private port As Integer
   Private caption As String
 
@@ -25,10 +24,11 @@ Public Class cModExtFidEliteTests
   Private Sub Answer(ByVal ParamArray steps() As Action(Of Form))
     If steps.Length = 0 Then Return
     Dim done As New List(Of Form)
+    Dim test As String = TestContext.CurrentContext.Test.ID
     Dim t As New Timer With {.Interval = 200}
     AddHandler t.Tick, Sub()
                          Dim f As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(x) x.Modal AndAlso Not done.Contains(x))
-                         If f Is Nothing Then Return
+                         If f Is Nothing OrElse TestContext.CurrentContext.Test.ID <> test Then Return
                          steps(done.Count)(f)
                          done.Add(f)
                          If done.Count = steps.Length Then t.Stop()
@@ -147,7 +147,7 @@ Public Class cModExtFidEliteTests
 
   <Test> Public Sub GetFidelOffer_AccountList()
     Dim fid As New cModExtFidElite
-    Assert.IsTrue(fid.SaveExtFidelInfo(1, PROG1) And fid.SaveExtFidelInfo(1, PROG2))
+    Assert.IsTrue(fid.SaveExtFidelInfo(1, PROG1) And fid.SaveExtFidelInfo(1, "YOUR_PROGRAM_ID_2"))
     fid = Offer("2900000000011", 100, Pick(1), Pick(0))
     Assert.AreEqual(0.15, fid.remisePercent)
     fid = Offer("2900000000011", 100, Pick(-1))

@@ -9,9 +9,8 @@ Public Module FidEliteServer
   Private accounts As New List(Of cAccount)
 
   Private Class cAccount
-    Public cuacId As Integer
+    Public cuacId, total As Integer
     Public loamId As String
-    Public total As Integer
     Public products As New List(Of String)
   End Class
 

@@ -35,7 +35,7 @@ Namespace Syvoza.slTools
     Inherits Form
     Public Description As String
     Public CancelButtonLabel As String = "Annuler"
-    Public ResultLine As Integer = -1
+    Public ResultLine As Integer
 
     Public Overloads Function ShowDialog(ByVal title As String, ByVal items As IEnumerable) As DialogResult
       Text = title
@@ -45,9 +45,7 @@ Namespace Syvoza.slTools
       Controls.AddRange(New Control() {lst, ok, cancel, New Label With {.Text = Description, .Dock = DockStyle.Top}})
       AcceptButton = ok
       CancelButton = cancel
-      For Each item As Object In items
-        lst.Items.Add(item)
-      Next
+      lst.Items.AddRange(items.Cast(Of Object).ToArray())
       lst.SelectedIndex = 0
       Dim result As DialogResult = ShowDialog()
       ResultLine = lst.SelectedIndex
