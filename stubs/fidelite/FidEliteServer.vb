@@ -42,6 +42,7 @@ Public Module FidEliteServer
 
   Private Function Answer(ByVal name As String, ByVal q As Specialized.NameValueCollection) As String
     If q("login") = "" Then Return "KO"
+    Dim sum As Double = Val(Replace(q("sum") & "", ",", "."))
     Select Case name
       Case "getCustomers"
         Dim i As Integer = customers.FindIndex(Function(c) c(11) = q("numCard"))
@@ -52,12 +53,12 @@ Public Module FidEliteServer
         Return If(list.Any(), "OK___" & String.Join("||", list), "NOACCOUNT")
       Case "getOffers"
         Dim account As cAccount = GetAccount(q)
-        Dim list = From o In offers Where o(1) = account.loamId AndAlso Val(q("sum").Replace(",", ".")) >= Val(o(5)) Select String.Join("//", o(0), o(2), o(3), o(4))
+        Dim list = From o In offers Where o(1) = account.loamId AndAlso sum >= Val(o(5)) Select String.Join("//", o(0), o(2), o(3), o(4))
         Return If(list.Any(), "OK___" & String.Join("||", list), "NOOFFER")
       Case "handlingTransaction"
         Dim account As cAccount = GetAccount(q)
         If q("offeId") <> "" AndAlso Not offers.Any(Function(o) o(0) = q("offeId") AndAlso o(1) = account.loamId) Then Return "KO"
-        Dim credit As Integer = Int(Val(q("sum").Replace(",", ".")))
+        Dim credit As Integer = Int(sum)
         account.total += credit
         account.products.AddRange(q("productNames").Split(";"c))
         Return "OK___" & credit & "/" & account.total
