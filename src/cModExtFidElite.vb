@@ -198,6 +198,7 @@ Public Class cModExtFidElite
       End Select
     Catch ex As Exception
       tr.TraceMsg("Exception: " & ex.ToString)
+      lastError = "Problème dans la demande d'informations Fid'Elite: " & ex.Message
     Finally
       tr.TraceVar("hasFidelData", hasFidelData)
       tr.TraceFunctionExit()
@@ -324,7 +325,7 @@ Public Class cModExtFidElite
       fidel.ville, _
       fidel.numInterne)
     Dim url As String = String.Format(baseUserURL, "saveCustomer")
-    url &= "&data=" & data
+    url &= "&data=" & Uri.EscapeDataString(data)
     url &= "&loamId=" & otherData
     Dim reponse As String
     Dim req As HttpWebRequest
