@@ -124,7 +124,7 @@ Public Class cModExtFidElite
           lastError = "Problème dans la demande d'informations Fid'Elite: KO. Code interne: GA."
           Return False
         Case Else
-          '* OK___loacId//loamId//name||hatId//loamId//name
+          '* OK___loacId//loamId//name||loacId//loamId//name
           reponse = cTools.SubstringAfterFirst(reponse, "___")
           Dim split() As String = reponse.Split(New String() {"||"}, StringSplitOptions.None)
           If split.Length > 1 Then
