@@ -247,9 +247,9 @@ Public Class cModExtFidElite
   Public Overrides Function SaveFidelTransaction(ByVal prodList As Object) As Boolean
     Dim reponse As String
     tr.TraceFunctionEntry(False)
-    Dim idProdList() As String = CType(prodList, String())
-    Dim productIds As String = idProdList(0)
-    Dim productNames As String = idProdList(1)
+    Dim prodLists() As String = CType(prodList, String())
+    Dim productIds As String = prodLists(0)
+    Dim productNames As String = prodLists(1)
     Dim url As String = String.Format(baseTransactionURL, "handlingTransaction")
     url &= "&cuacId=" & cuacId
     url &= "&loacId=" & loacId
